@@ -41,9 +41,9 @@ Public Class MacroSelect
         Dim sr As New System.IO.StreamReader(System.IO.Directory.GetCurrentDirectory & "\macro\" & MacroList.SelectedItem.ToString)
         Dim line_count As Integer = 0
 
-        '- first line is the device name
+        '- first line is the header that Macro.MacroSaveFunction writes
         '- second line is the number of iterations
-        If sr.ReadLine <> "OBDEZA-Beta" Then
+        If sr.ReadLine <> "MH-Beta" Then
             MsgBox("The Macro file is not for this device.")
             sr.Close()
             Exit Sub
