@@ -60,7 +60,7 @@ Partial Public Class KeyBoard
             keyTilde.Visibility = Visibility.Visible
             keyTilde.Content = "～"
             keyBackQuatation.Visibility = Visibility.Visible
-            keyBackQuatation.Content = "`"
+            keyBackQuatation.Content = "｀"
             keyDoubleQuatation.Content = "''"
             keySingleQuatation.Content = "'"
 
