@@ -1260,6 +1260,8 @@ Partial Public Class MainWindow
         isConnected = False
         connectedDevice = ""
         Call InfoUpdate("Detecting device...")
+        ' The comPort of config.dat is probed first. Empty, it is skipped.
+        Call ConnectionCheck(fixedComPort)
 
         'Detect OBDEZA-Beta
         For Each MohItem As ManagementObject In mos.Get
