@@ -227,12 +227,13 @@ Partial Public Class KeyBoard
             MsgBox("Select Main key first.")
         Else
             ' Clicking again replaces the first modifier.
-            keySecondary = CType(sender, Button).Content
-            If AssignedKeyLabel.Content = keySecondary Then
+            Dim newSecondary As String = CType(sender, Button).Content
+            If AssignedKeyLabel.Content = newSecondary Then
                 MsgBox("Same as Main key.")
-            ElseIf AssignedKeyLabel.Content.IndexOf(keySecondary) <> -1 Then
+            ElseIf AssignedKeyLabel.Content.IndexOf(newSecondary) <> -1 Then
                 MsgBox("Same key included.")
             Else
+                keySecondary = newSecondary
                 DisplayAssinedKey()
             End If
         End If
@@ -244,12 +245,13 @@ Partial Public Class KeyBoard
         ElseIf AssignedKeyLabel.Content.IndexOf(" + ") = -1 Then
             MsgBox("Select Combination Key1 first")
         Else
-            keySecondary2 = CType(sender, Button).Content
+            Dim newSecondary2 As String = CType(sender, Button).Content
             ' Uses the same substring test, which also catches the first modifier and the main
             ' key.
-            If AssignedKeyLabel.Content.IndexOf(keySecondary2) <> -1 Then
+            If AssignedKeyLabel.Content.IndexOf(newSecondary2) <> -1 Then
                 MsgBox("Same key included.")
             Else
+                keySecondary2 = newSecondary2
                 DisplayAssinedKey()
             End If
         End If
