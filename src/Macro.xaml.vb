@@ -106,9 +106,9 @@ Public Class Macro
             listCommand = "Wait sec"
         End If
 
-        ' The checks run in order and the last match wins, so any row whose text contains "Macro"
-        ' is handled as a Macro command.
-        If listItem.IndexOf("Macro") <> -1 Then
+        ' The checks run in order and the last match wins, so any command row whose text contains
+        ' "Macro" is handled as a Macro command. The "Start Macro" row 0 is not edited.
+        If listItem.IndexOf("Macro") <> -1 And listIndex <> 0 Then
             listCommand = "Macro"
         End If
 
@@ -311,7 +311,7 @@ Public Class Macro
             'Macroはリストの最後に追加
             If itemText.IndexOf("Macro") <> -1 Then
                 ConfigurationList.Items.Add(itemText)
-                ConfigurationList.SelectedIndex = listIndex + 1
+                ConfigurationList.SelectedIndex = ConfigurationList.Items.Count - 1
             Else
 
                 ' With "Start Macro" selected the new row always goes below it, so the placeholder
@@ -337,7 +337,7 @@ Public Class Macro
         If (ConfigurationList.SelectedItem = "Start Macro") Then Exit Sub
         ' "Start Macro" is never deleted. After removal the selection moves to the row above.
         Dim selectedIndex As Integer = ConfigurationList.SelectedIndex
-        ConfigurationList.Items.Remove(ConfigurationList.SelectedItem)
+        ConfigurationList.Items.RemoveAt(selectedIndex)
         ConfigurationList.SelectedIndex = selectedIndex - 1 'itemが１つ前にずれてしまう
 
     End Sub
@@ -608,8 +608,8 @@ Public Class Macro
 
                     ' itemData is text here and is compared as a number. Values under 255 are sent
                     ' as they are, with 001 in the third field. From 255 up, the second field is
-                    ' the value divided by 255 and rounded down, with 255 in the third field; 600
-                    ' gives 2 and 255.
+                    ' the value divided by 255, rounded down and padded to three digits, with 255 in
+                    ' the third field; 600 gives 002 and 255.
                     If itemData < 255 Then
                         stringNextIndex = "00" + itemData
                         SerialPort.Write(nextIndex & stringNextIndex.Substring(stringNextIndex.Length - 3, 3) & ";") 'msec
@@ -617,7 +617,7 @@ Public Class Macro
                         SerialPort.Write(nextItemIndex + "001" & ";") 'sec
                         System.Threading.Thread.Sleep(20)
                     Else
-                        SerialPort.Write(nextIndex & Math.Floor(Int32.Parse(itemData) / 255) & ";") 'msec
+                        SerialPort.Write(nextIndex & Math.Floor(Int32.Parse(itemData) / 255).ToString("000") & ";") 'msec
                         System.Threading.Thread.Sleep(20)
                         SerialPort.Write(nextItemIndex + "255" & ";") 'sec
                         System.Threading.Thread.Sleep(20)
@@ -636,7 +636,7 @@ Public Class Macro
                         SerialPort.Write(nextItemIndex + "001" & ";") 'sec
                         System.Threading.Thread.Sleep(20)
                     Else
-                        SerialPort.Write(nextIndex & Math.Floor(Int32.Parse(itemData) / 255) & ";") 'msec
+                        SerialPort.Write(nextIndex & Math.Floor(Int32.Parse(itemData) / 255).ToString("000") & ";") 'msec
                         System.Threading.Thread.Sleep(20)
                         SerialPort.Write(nextItemIndex + "255" & ";") 'sec
                         System.Threading.Thread.Sleep(20)

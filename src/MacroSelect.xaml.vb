@@ -86,7 +86,8 @@ Public Class MacroSelect
         'close the file
         sr.Close()
 
-        'adjust the macro file number
+        'adjust the macro file number; a file outside the twelve slots leaves no name
+        LabelMacroName.Content = ""
         If MacroList.SelectedItem = "Macro#01.mcr" Then
             LabelMacroName.Content = "Macro.1"
         End If
