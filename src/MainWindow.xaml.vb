@@ -1449,14 +1449,16 @@ Partial Public Class MainWindow
     Public Sub keyLoadFromDevice(ByVal source As Object, ByVal e As ElapsedEventArgs)
 
         'データ受信
-        receivedData = ReceiveSerialData()
+        receivedData &= ReceiveSerialData()
 
         '受信データを1行ごとに読込
         Dim receivedLines() As String = Split(receivedData, vbCrLf)
+        receivedData = receivedLines(receivedLines.Length - 1)
 
         ' This runs every 20 ms on a thread-pool thread. Replies are split on CRLF, and empty
-        ' pieces, such as the one after a final CRLF, are skipped.
-        For count = 0 To receivedLines.Length - 1 Step 1
+        ' pieces are skipped. The piece after the last CRLF, a line not yet fully received, is kept
+        ' in receivedData and completed by the next poll.
+        For count = 0 To receivedLines.Length - 2 Step 1
 
             Dim receivedLine As String = receivedLines(count)
 
@@ -1784,6 +1786,9 @@ Partial Public Class MainWindow
                             End If
 
                             '通信終了の制御記号を発信する
+                            ' The key writes queued above run first, while presetLoading still
+                            ' holds back their own "complete;".
+                            Application.Current.Dispatcher.Invoke(Sub() Exit Sub, DispatcherPriority.Normal)
                             System.Threading.Thread.Sleep(100)
                             ' A single "complete;" closes the batch of preset writes.
                             Try
