@@ -109,7 +109,7 @@ Partial Public Class MainWindow
                 ' The index follows ArrayKeyboard, which matches the list order filled by
                 ' KeyInitialize. An unknown layout gives -1 and clears the selection. Setting the
                 ' index raises SelectionChanged, which initialConfigLoading suppresses.
-                KeyboardLayoutList.SelectedIndex = Int32.Parse(Array.IndexOf(ArrayKeyboard, keyboardLayout))
+                KeyboardLayoutList.SelectedIndex = Array.IndexOf(ArrayKeyboard, keyboardLayout)
             End If
 
             If firstText = "comWait" Then
@@ -1855,7 +1855,7 @@ Partial Public Class MainWindow
                                     End If
 
                                     'アレイ上のキー番号の読み込み
-                                    Dim keyArrayNumber As Integer = Int32.Parse(Array.IndexOf(ArrayFunction, keyName))
+                                    Dim keyArrayNumber As Integer = Array.IndexOf(ArrayFunction, keyName)
 
                                     'keyMainContentsの処理
                                     If keyArrayNumber = -1 Then
