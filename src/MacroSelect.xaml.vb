@@ -9,12 +9,12 @@ Public Class MacroSelect
         ' Set the size of the return window
         System.Windows.Application.Current.MainWindow = Me
         ' get the screen size
-        If CType(System.Windows.Application.Current.MainWindow, FrameworkElement).Height > screenHeight Then
+        If System.Windows.Application.Current.MainWindow.Height > screenHeight Then
             ' The window is shrunk to fit the primary screen.
-            CType(System.Windows.Application.Current.MainWindow, FrameworkElement).Height = screenHeight
+            System.Windows.Application.Current.MainWindow.Height = screenHeight
         End If
-        If CType(System.Windows.Application.Current.MainWindow, FrameworkElement).Width > screenWidth Then
-            CType(System.Windows.Application.Current.MainWindow, FrameworkElement).Width = screenWidth
+        If System.Windows.Application.Current.MainWindow.Width > screenWidth Then
+            System.Windows.Application.Current.MainWindow.Width = screenWidth
         End If
         ' Load the macro file
         MacroFileLoad()
