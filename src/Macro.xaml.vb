@@ -774,11 +774,11 @@ Public Class Macro
     Private Sub ReleaseWaitText_LostFocus(sender As Object, e As RoutedEventArgs) Handles ReleaseWaitText.LostFocus
         If (IsNumeric(ReleaseWaitText.Text)) Then
             ReleaseWaitText.Text = Int32.Parse(Math.Floor(Single.Parse(ReleaseWaitText.Text)))
-            If (Int32.Parse(ReleaseWaitText.Text)) > &HFF Then
-                ReleaseWaitText.Text = &HFF
+            If (Int32.Parse(ReleaseWaitText.Text)) > 255 Then
+                ReleaseWaitText.Text = 255
             End If
         Else
-            ReleaseWaitText.Text = &HA
+            ReleaseWaitText.Text = 10
         End If
     End Sub
 
