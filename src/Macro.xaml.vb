@@ -120,9 +120,7 @@ Public Class Macro
             winKB.Owner = Me
             ' A dialog closed without confirming leaves listItemText empty, so the row stays as it
             ' was.
-            Dim tempData As Nullable(Of Integer) = winKB.ShowDialog()
-
-            If tempData = True Then
+            If winKB.ShowDialog() = True Then
                 Dim selectedKey As String = winKB.AssignedKeyLabel.Content
 
                 'x => εキーの仕様 キーの組み合わせ
@@ -157,9 +155,7 @@ Public Class Macro
 
             Dim selectedMacro = New MacroSelect
             selectedMacro.Owner = Me
-            Dim tempData As Nullable(Of Integer) = selectedMacro.ShowDialog()
-
-            If tempData = True Then
+            If selectedMacro.ShowDialog() = True Then
                 Dim selectedMacroFile As String = selectedMacro.LabelMacroName.Content
 
                 If selectedMacroFile = "" Then
@@ -230,9 +226,7 @@ Public Class Macro
         If listItem = "Press Key" Or listItem = "Release Key" Or listItem = "Write Key" Then
             Dim winKB = New KeyBoard("", "", "", keyboardLayout)
             winKB.Owner = Me
-            Dim tempData As Nullable(Of Integer) = winKB.ShowDialog()
-
-            If tempData = True Then
+            If winKB.ShowDialog() = True Then
                 Dim selectedKey As String = winKB.AssignedKeyLabel.Content
 
                 'x => εキーの仕様 キーの組み合わせ
@@ -263,9 +257,7 @@ Public Class Macro
 
             Dim selectedMacro = New MacroSelect
             selectedMacro.Owner = Me
-            Dim tempData As Nullable(Of Integer) = selectedMacro.ShowDialog()
-
-            If tempData = True Then
+            If selectedMacro.ShowDialog() = True Then
                 Dim selectedMacroFile As String = selectedMacro.LabelMacroName.Content
 
                 If selectedMacroFile = "" Then

@@ -1976,10 +1976,8 @@ Partial Public Class MainWindow
         ' The dialog receives the main, second and third parts in that order, plus the layout.
         Dim newWindow As New KeyBoard(keyContents, keyContentsSecondary, keyContentsThiciary, keyboardLayout)
         newWindow.Owner = Me
-        Dim result As Integer? = newWindow.ShowDialog()
-
         ' A duplicate only raises a warning, and the assignment is applied either way.
-        If result = True Then
+        If newWindow.ShowDialog() = True Then
 
             '同一キーのデュプリケーションチェック
             If DuplicationCheck(keyName, newWindow.AssignedKeyLabel.Content) Then
@@ -2078,9 +2076,7 @@ Partial Public Class MainWindow
 
         Dim newWindow As New FirmUpdate(currentComPort, avrdudeWait)
         newWindow.Owner = Me
-        Dim result As Integer? = newWindow.ShowDialog()
-
-        If result = True Then
+        If newWindow.ShowDialog() = True Then
             textData = newWindow.HexList.SelectedItem
             Call FirmwareUpdate(textData)
         End If
@@ -2320,11 +2316,7 @@ Partial Public Class MainWindow
         ' connection this window opened.
         Dim newWindow As New Macro(keyboardLayout, SerialPort, ArrayKeyName, ArrayKeyCode)
         newWindow.Owner = Me
-        Dim result As Integer? = newWindow.ShowDialog()
-
-        If result = True Then
-
-        End If
+        newWindow.ShowDialog()
 
     End Sub
 
